@@ -17,7 +17,7 @@ namespace CSharp
 		private void Page_Load(object sender, System.EventArgs e)
 		{
 			ibqsZipObject ibqszip = new ibqsZipObjectClass();
-			ibqszip = (ibqsZipObject)Server.CreateObject("ibqsZip.ibqsZipObject");//创建一个实例
+			ibqszip = (ibqsZipObject)Microsoft.VisualBasic.Interaction.CreateObject("ibqsZip.ibqsZipObject");//创建一个实例
 			
 			string sRoot = Server.MapPath(".")+"\\";
 
@@ -32,7 +32,7 @@ namespace CSharp
 			ibqszip.AddFile(sRoot + "UnZip.aspx.cs");//添加UnZip.aspx.cs到压缩文件里
 			// The third argument includes subfolders; the pattern filters by name, so Free
 			// contributes only dll files.
-			ibqszip.AddDir(sRoot + "BIN","*.*",true);//添加BIN目录下所有文件(包含子目录)
+			ibqszip.AddDir(sRoot + "bin","*.*",true);//添加BIN目录下所有文件(包含子目录)
 			ibqszip.AddDir(sRoot + "Free","*.dll",true);//添加Free目录下所有dll文件(包含子目录)
 
 

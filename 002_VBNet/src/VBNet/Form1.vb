@@ -1203,12 +1203,11 @@ Public Class Form1
         ' corrected data, and negative for an error. Each call writes its own INI and LOG pair.
         ex = VirtualXML_MicroValidaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9",
                                    "TCH850701RM1", "TIENDAS CHEDRAUI", "601", "11950", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key",
-                                   "12345678a", "ValidadoOK.INI", "ValidadoOK.LOG", "")
+                                   "12345678a", "ValidadoOK.ini", "ValidadoOK.log", "")
         If ex = 0 Then
-            ' The library is given "ValidadoOK.INI" and "ValidadoOK.LOG", but they are read back
-            ' as ".ini" and ".log". The names only match because Windows file names are not
-            ' case-sensitive by default, so keep the spellings in step on any case-sensitive
-            ' volume.
+            ' The names passed to the library ("ValidadoOK.ini", "ValidadoOK.log") must be
+            ' spelled exactly as they are read back here: on a case-sensitive volume
+            ' "ValidadoOK.INI" and "ValidadoOK.ini" are different files.
             MessageBox.Show(System.IO.File.ReadAllText("ValidadoOK.ini"), "Datos Validados Correctamente", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
             MessageBox.Show(System.IO.File.ReadAllText("ValidadoOK.log"), "Error en validación de datos fiscales", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -1217,7 +1216,7 @@ Public Class Form1
         ' Walmart
         ex = VirtualXML_MicroValidaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9",
                                    "NWM9709244W4", "WALMART", "601", "11950", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key",
-                                   "12345678a", "ValidadoErrorParcial.INI", "ValidadoErrorParcial.LOG", "")
+                                   "12345678a", "ValidadoErrorParcial.ini", "ValidadoErrorParcial.log", "")
         ' 1 means the supplied name or data did not match, but correct taxpayer data came back.
         ' Both files are therefore read and shown together.
         If ex = 1 Then
@@ -1232,7 +1231,7 @@ Public Class Form1
         ' Persona Fisica
         ex = VirtualXML_MicroValidaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9",
                                    "FOLR670417KD6", "CARLOS MENDEZ ORTIZ", "605", "07270", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key",
-                                   "12345678a", "ValidadoError.INI", "ValidadoError.LOG", "")
+                                   "12345678a", "ValidadoError.ini", "ValidadoError.log", "")
 
         ' Only a negative result is reported. Zero or a positive result shows nothing for this
         ' case.
@@ -1245,7 +1244,7 @@ Public Class Form1
     Private Sub btnConsultaDirectaRfc_Click(sender As Object, e As EventArgs) Handles btnConsultaDirectaRfc.Click
         ' Datos Fiscales Encontrados
         Dim ex As Integer
-        ex = VirtualXML_MicroConsultaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9", "NES220325179", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key", "12345678a", "ConsultaOK.INI", "ConsultaOK.LOG", "")
+        ex = VirtualXML_MicroConsultaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9", "NES220325179", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key", "12345678a", "ConsultaOK.ini", "ConsultaOK.log", "")
         ' Zero means data was found and written to the INI. Otherwise only the log is read.
         If ex = 0 Then
             MessageBox.Show(System.IO.File.ReadAllText("ConsultaOK.ini"), "Datos Fiscales encontrados", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1255,7 +1254,7 @@ Public Class Form1
         End If
 
         ' No existe informacion al respecto
-        ex = VirtualXML_MicroConsultaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9", "LODJ360912Q76", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key", "12345678a", "ConsultaError.INI", "ConsultaError.LOG", "")
+        ex = VirtualXML_MicroConsultaDatosFiscales("YOUR_API_TOKEN", "Microservices", "EKU9003173C9", "LODJ360912Q76", "CSD_EKU9003173C9.cer", "CSD_EKU9003173C9.key", "12345678a", "ConsultaError.ini", "ConsultaError.log", "")
         ' The log is shown whatever the call returns. This case expects no data for the RFC.
         MessageBox.Show(System.IO.File.ReadAllText("ConsultaError.log"), "No tenemos información sobre el RFC", MessageBoxButtons.OK, MessageBoxIcon.Error)
 

@@ -37,7 +37,7 @@ namespace VBNet
             XChart os_XImage;
             // Created through Server.CreateObject, so the component must be registered on the
             // server under this name or the page fails here.
-            os_XImage = (XChart)Server.CreateObject("HSky.XChart");
+            os_XImage = (XChart)Microsoft.VisualBasic.Interaction.CreateObject("HSky.XChart");
 
             //清空
             os_XImage.Clear();

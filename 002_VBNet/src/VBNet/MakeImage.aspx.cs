@@ -39,7 +39,7 @@ namespace VBNet
 			// response.
 			ibqsImageObject ibqs;
 			//创建对象
-			ibqs = (ibqsImageObject)Server.CreateObject("ibqsImage.ibqsImageObject");
+			ibqs = (ibqsImageObject)Microsoft.VisualBasic.Interaction.CreateObject("ibqsImage.ibqsImageObject");
 				// The canvas is 400 by 300, and every coordinate below assumes that size.
 				ibqs.Width = 400;
 				ibqs.Height = 300;

@@ -23,7 +23,7 @@ Public Class UnZip
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim Zip As ibqsZip.ibqsZipObject = Server.CreateObject("ibqsZip.ibqsZipObject")
+        Dim Zip As ibqsZip.ibqsZipObject = CreateObject("ibqsZip.ibqsZipObject")
         Dim sDir As String = Server.MapPath(".") & "\"
         Zip.IsKeepPaths = True          '设置是否记录文件所在的路径
         ' This is the archive that Zip.aspx writes into the same folder.

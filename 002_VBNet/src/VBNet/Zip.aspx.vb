@@ -25,7 +25,7 @@ Public Class Zip
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Server.CreateObject needs the ibqsZip COM component registered on the server.
-        Dim Zip As ibqsZip.ibqsZipObject = Server.CreateObject("ibqsZip.ibqsZipObject")
+        Dim Zip As ibqsZip.ibqsZipObject = CreateObject("ibqsZip.ibqsZipObject")
         Dim f1, f2, f As String
         ' The trailing backslash lets file names be appended directly, and every path below is
         ' built from this page's folder.
@@ -39,7 +39,7 @@ Public Class Zip
         Zip.AddFile(f)             ' 将文件加到文件列表中
         Zip.AddFile(f1)
         Zip.AddFile(f2)
-        Zip.AddDir(Dir & "BIN", "*.*", True) '将要压缩的目录加入到文件列表中
+        Zip.AddDir(Dir & "bin", "*.*", True) '将要压缩的目录加入到文件列表中
         Zip.AddDir(Dir & "Free", "*.dll", True)
         Dim DstFile As String = Dir & "User.zip"
         Zip.Password = ""                           '设置压缩密码
