@@ -67,8 +67,7 @@ Public Class SieveTests
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         Assert.Equal(" 50000 iterations", sieve.StandardOutput.ReadLine())
         Assert.Matches("^ 5133 primes in  ?\d+ ms\.$", sieve.StandardOutput.ReadLine())
-        sieve.StandardInput.Write("x")
-        sieve.StandardInput.Flush()
+        sieve.StandardInput.Close()
         Assert.True(sieve.WaitForExit(10000))
     End Sub
 End Class
