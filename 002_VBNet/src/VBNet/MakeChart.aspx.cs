@@ -35,8 +35,8 @@ namespace VBNet
         private void Page_Load(object sender, System.EventArgs e)
         {
             XChart os_XImage;
-            // Created through Server.CreateObject, so the component must be registered on the
-            // server under this name or the page fails here.
+            // Created through CreateObject, so the component must be found (here in bin) under
+            // this name or the page fails here.
             os_XImage = (XChart)Microsoft.VisualBasic.Interaction.CreateObject("HSky.XChart");
 
             //清空

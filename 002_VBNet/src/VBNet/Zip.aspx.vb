@@ -24,7 +24,7 @@ Public Class Zip
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' Server.CreateObject needs the ibqsZip COM component registered on the server.
+        ' CreateObject needs the ibqsZip component (here its stand-in in bin) under this ProgId.
         Dim Zip As ibqsZip.ibqsZipObject = CreateObject("ibqsZip.ibqsZipObject")
         Dim f1, f2, f As String
         ' The trailing backslash lets file names be appended directly, and every path below is
