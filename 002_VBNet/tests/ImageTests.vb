@@ -21,7 +21,7 @@ Public Class ImageTests
 
     <Fact>
     Public Sub MakeChartAnswersA500By300Jpeg()
-        AssertImage("/MakeChart.aspx", "image/*", ImageFormat.Jpeg, New Size(500, 300))
+        AssertImage("/MakeChart.aspx", "image/jpeg", ImageFormat.Jpeg, New Size(500, 300))
     End Sub
 
     <Fact>

@@ -38,7 +38,8 @@ namespace VBNet
             // Created through CreateObject, so the component must be found (here in bin) under
             // this name or the page fails here.
             os_XImage = (XChart)Microsoft.VisualBasic.Interaction.CreateObject("HSky.XChart");
-
+            try
+            {
             //清空
             os_XImage.Clear();
 
@@ -125,16 +126,17 @@ namespace VBNet
 
             // The content type is set before the image bytes are written so the browser treats the
             // response as an image.
-            Response.ContentType = "image/*";
+            Response.ContentType = "image/jpeg";
 
             // The argument 100 is passed as the JPEG quality; the result must be cast to a byte
             // array for BinaryWrite.
             Response.BinaryWrite((byte[])os_XImage.get_JpgImage(100));
-
-            //关闭
-            os_XImage.Close();
-            // Close runs only when no earlier call throws, so a failure above leaves the object
-            // open.
+            }
+            finally
+            {
+                //关闭
+                os_XImage.Close();
+            }
             os_XImage = null;
         }
     }

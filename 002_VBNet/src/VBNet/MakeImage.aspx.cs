@@ -40,6 +40,8 @@ namespace VBNet
 			ibqsImageObject ibqs;
 			//创建对象
 			ibqs = (ibqsImageObject)Microsoft.VisualBasic.Interaction.CreateObject("ibqsImage.ibqsImageObject");
+			try
+			{
 				// The canvas is 400 by 300, and every coordinate below assumes that size.
 				ibqs.Width = 400;
 				ibqs.Height = 300;
@@ -85,10 +87,14 @@ namespace VBNet
 				ibqs.SetSaturation(0);
 				ibqs.SetContrast(0);
 				ibqs.SetBrightness(0);
-			//输出GIF图片
-			ibqs.SaveGifToPage();
-			//释放对象
-			ibqs.Close();
+				//输出GIF图片
+				ibqs.SaveGifToPage();
+			}
+			finally
+			{
+				//释放对象
+				ibqs.Close();
+			}
 			// Close releases the COM object's resources. Clearing the reference afterwards stops
 			// any further use of the closed object.
 			ibqs = null;
