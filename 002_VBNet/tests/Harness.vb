@@ -58,7 +58,7 @@ Public Class FormDriver
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly form As New VBNET.Form1
+    Private ReadOnly form As New VBNet.Form1
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -81,7 +81,7 @@ Public Class FormDriver
                                        Next
                                    End Sub
             timer.Start()
-            CType(GetType(VBNET.Form1).GetProperty(button, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), Button).PerformClick()
+            CType(GetType(VBNet.Form1).GetProperty(button, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), Button).PerformClick()
         End Using
         Return shown
     End Function

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Namespace VBNET
+Namespace VBNet
 Public Class Form1
 
     Private Sub btnGeneraCFDI40_Click(sender As Object, e As EventArgs) Handles btnGeneraCFDI40.Click

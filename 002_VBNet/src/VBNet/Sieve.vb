@@ -1,4 +1,4 @@
-Namespace vbnet
+Namespace VBNet
 Module Sieve
 
     ''' <summary>

@@ -7,7 +7,7 @@
 ' parameter is the attribute it stands for, and an empty string leaves that attribute out.
 Imports System.Runtime.InteropServices
 
-Namespace VBNET
+Namespace VBNet
 Public Module VirtualXML
 
     ' The library's file name; Mono loads libVirtualXML.so from the program's folder.
