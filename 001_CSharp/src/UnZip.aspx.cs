@@ -16,8 +16,7 @@ namespace CSharp
 	{
 		private void Page_Load(object sender, System.EventArgs e)
 		{
-			ibqsZipObject ibqszip = new ibqsZipObjectClass();
-			ibqszip = (ibqsZipObject)Microsoft.VisualBasic.Interaction.CreateObject("ibqsZip.ibqsZipObject");//创建一个实例
+			ibqsZipObject ibqszip = (ibqsZipObject)Microsoft.VisualBasic.Interaction.CreateObject("ibqsZip.ibqsZipObject");//创建一个实例
 			
 			string sRoot = Server.MapPath(".") +"\\";
 			

@@ -46,7 +46,7 @@ Public Class Zip
         ' The relative href 'User.zip' works only because DstFile lies in the same folder as this
         ' page.
         If Zip.ZipTo(DstFile) = True Then ' 将文件压缩到 DstFile
-            Response.Write("压缩文件成功!点击<a href='" & "User.zip" & "'>这里</a>打开压缩文件.")
+            Response.Write("压缩文件成功!点击<a href='User.zip'>这里</a>打开压缩文件.")
         Else
             Response.Write("压缩文件失败!<br>错误信息:" & Zip.Message)
         End If
