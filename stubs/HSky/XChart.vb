@@ -140,20 +140,6 @@ Public Class XChart
         Return If(kept.ContainsKey(key), kept(key)(i), dflt)
     End Function
 
-    Private Shared Function Col(rrggbb As Object) As Color
-        Return Color.FromArgb(&HFF000000 Or Convert.ToInt32(CStr(rrggbb), 16))
-    End Function
-
-    ' The named font when installed, else one that has Chinese glyphs, else the default sans serif.
-    Private Shared Function Family(name As String) As FontFamily
-        Dim fallback As FontFamily = FontFamily.GenericSansSerif
-        For Each f As FontFamily In New InstalledFontCollection().Families
-            If f.Name = name Then Return f
-            If f.Name = "Droid Sans Fallback" OrElse f.Name.Contains("WenQuanYi") OrElse f.Name.Contains("CJK SC") Then fallback = f
-        Next
-        Return fallback
-    End Function
-
     Private Function FontOf(key As String) As Font
         Return New Font(Family(CStr(Arg(key, 1, "宋体"))), CSng(Arg(key, 0, 9)), CType(Arg(key, 2, 0), FontStyle))
     End Function

@@ -32,10 +32,6 @@ Public Class ibqsImageObject
         Return g
     End Function
 
-    Private Shared Function Col(rrggbb As String) As Color
-        Return Color.FromArgb(&HFF000000 Or Convert.ToInt32(rrggbb, 16))
-    End Function
-
     Private Shared Function Box(x1 As Integer, y1 As Integer, x2 As Integer, y2 As Integer) As Rectangle
         Return Rectangle.FromLTRB(Math.Min(x1, x2), Math.Min(y1, y2), Math.Max(x1, x2), Math.Max(y1, y2))
     End Function
@@ -107,16 +103,6 @@ Public Class ibqsImageObject
         End Using
         g.Restore(state)
     End Sub
-
-    ' The named font when installed, else one that has Chinese glyphs, else the default sans serif.
-    Private Shared Function Family(name As String) As FontFamily
-        Dim fallback As FontFamily = FontFamily.GenericSansSerif
-        For Each f As FontFamily In New InstalledFontCollection().Families
-            If f.Name = name Then Return f
-            If f.Name = "Droid Sans Fallback" OrElse f.Name.Contains("WenQuanYi") OrElse f.Name.Contains("CJK SC") Then fallback = f
-        Next
-        Return fallback
-    End Function
 
     Public Sub SetHue(v As Integer)
         ' Turns the colours about the grey axis (the usual luminance-preserving hue matrix).
